@@ -328,12 +328,12 @@ Partial Public Class XboxApi
                 End Using
 
               Case StringTable.Lookup(-1979012773) ' tracks
-                Using reader.ReadSubtree()
+                Using trackReader = reader.ReadSubtree()
                   Do
                     Dim trackTags As List(Of KeyValuePair(Of Byte, String)) = Nothing
                     ' ReadTrack returns False at the end of the track list, which ends this
                     ' section.
-                    If Not ReadTrack(reader, trackTags, 25) Then Exit Do
+                    If Not ReadTrack(trackReader, trackTags, 25) Then Exit Do
                     trackTags.Add(New KeyValuePair(Of Byte, String)(4, StringTable.Lookup(-1979012958)))
                     results.Add(trackTags.ToArray())
                   Loop
