@@ -899,15 +899,15 @@ NextCriteria:
   End Function
 
   ''' <summary>
-  ''' Only limited requests use the disk cache, keyed by the artist's case-insensitive hash and
-  ''' the limit; only page 0 is written back.
+  ''' Only limited requests for page 0 use the disk cache, keyed by the artist's case-insensitive
+  ''' hash and the limit.
   ''' </summary>
   Public Function GetArtistTopTracks(ByVal artistId As String, ByVal page As Integer, ByVal limit As Integer) As KeyValuePair(Of Byte, String)()()
     Dim cacheName As String = Hex(StringComparer.OrdinalIgnoreCase.GetHashCode(artistId)) & CStr(limit) & StringTable.Lookup(-1979012330)
 
     Dim cache As New Dictionary(Of String, KeyValuePair(Of Byte, String)()())()
     Dim totals As New Dictionary(Of String, Integer)()
-    Dim tracks As KeyValuePair(Of Byte, String)()() = If(limit = Integer.MaxValue, Nothing, LoadCache(cacheName, cache, totals, String.Empty))
+    Dim tracks As KeyValuePair(Of Byte, String)()() = If(limit = Integer.MaxValue OrElse page <> 0, Nothing, LoadCache(cacheName, cache, totals, String.Empty))
     If tracks IsNot Nothing Then Return tracks
 
     Dim results As New List(Of KeyValuePair(Of Byte, String)())()
@@ -1072,12 +1072,11 @@ NextCriteria:
 
     body.Length = 0
     body.Append(StringTable.Lookup(-1979013828))
-    body.Append(name)
+    body.Append(name.Replace("\", "\\").Replace("""", "\"""))
     body.Append(StringTable.Lookup(-1979013812))
     Dim batchCount As Integer = 0
     For index = 0 To trackIds.Length - 1
       If trackIds(index) Is Nothing Then
-        resultIds.Add(Nothing)
         Continue For
       End If
       ' A batch is sent when the 101st id arrives, before that id is appended. Example: 250 ids
@@ -1108,6 +1107,12 @@ NextCriteria:
 
     response = PostUserService(address, body.ToString())
     parseResponse()
+
+    ' Nothing goes in at each Nothing track id's own position, after the playlist id, once the
+    ' responses have filled in the ids around it.
+    For index = 0 To trackIds.Length - 1
+      If trackIds(index) Is Nothing Then resultIds.Insert(Math.Min(index + 1, resultIds.Count), Nothing)
+    Next
 
     Return resultIds.ToArray()
   End Function
@@ -1610,6 +1615,8 @@ NextCriteria:
 
       If startPositionMs > 0 AndAlso url = currentStreamUrl Then
         slot = currentSlot
+        WebStreamClose(slot)
+        AbortStreamThread(slot)
       Else
         ' Cleared first so a failure part way through leaves no stale url or key for the seek
         ' path to reuse.
@@ -2506,7 +2513,7 @@ NextCriteria:
         If length <= 0 Then length = 4096
 
         ' A MemoryStream over an existing array cannot grow, so Buffer is enlarged to the
-        ' announced length first.
+        ' announced length first, and left out when no length is announced.
         If type = ResponseType.Binary AndAlso Buffer IsNot Nothing AndAlso length > Buffer.Length Then
           Buffer = New Byte(length - 1) {}
         End If
@@ -2514,7 +2521,7 @@ NextCriteria:
         Dim data As Byte()
         Dim total As Integer = 0
 
-        Using memory As IO.MemoryStream = If(type <> ResponseType.Binary OrElse Buffer Is Nothing,
+        Using memory As IO.MemoryStream = If(type <> ResponseType.Binary OrElse Buffer Is Nothing OrElse response.ContentLength < 0,
                                              New IO.MemoryStream(length),
                                              New IO.MemoryStream(Buffer))
           Dim block(4095) As Byte
@@ -2541,7 +2548,7 @@ NextCriteria:
               End Using
             End Using
           Else
-            data = If(type <> ResponseType.Binary OrElse Buffer Is Nothing, memory.GetBuffer(), Buffer)
+            data = If(type <> ResponseType.Binary OrElse Buffer Is Nothing OrElse response.ContentLength < 0, memory.GetBuffer(), Buffer)
           End If
         End Using
 
