@@ -288,8 +288,8 @@ Partial Public Class XboxApi
                   Do While artistReader.Read()
                     If artistReader.NodeType = Xml.XmlNodeType.Element Then
                       Select Case artistReader.Name
-                        Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(1, artistReader.ReadValue()))
-                        Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(32, artistReader.ReadValue()))
+                        Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Id, artistReader.ReadValue()))
+                        Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Artist, artistReader.ReadValue()))
                         Case StringTable.Lookup(-1979012765) : tags.Add(New KeyValuePair(Of Byte, String)(40, artistReader.ReadValue()))
                         Case StringTable.Lookup(-1979012750) : tags.Add(New KeyValuePair(Of Byte, String)(67, artistReader.ReadValue()))
                       End Select
@@ -306,15 +306,15 @@ Partial Public Class XboxApi
                   Do While albumReader.Read()
                     If albumReader.NodeType = Xml.XmlNodeType.Element Then
                       Select Case albumReader.Name
-                        Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(1, albumReader.ReadValue()))
-                        Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(30, albumReader.ReadValue()))
+                        Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Id, albumReader.ReadValue()))
+                        Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Album, albumReader.ReadValue()))
                         Case StringTable.Lookup(-1979012765) : tags.Add(New KeyValuePair(Of Byte, String)(40, albumReader.ReadValue()))
                         Case StringTable.Lookup(-1979012750) : tags.Add(New KeyValuePair(Of Byte, String)(67, albumReader.ReadValue()))
                         Case StringTable.Lookup(-1979012816)
                           Using artistReader = albumReader.ReadSubtree()
                             Do While artistReader.Read()
                               If artistReader.NodeType = Xml.XmlNodeType.Element AndAlso artistReader.Name = StringTable.Lookup(-1979012760) Then
-                                tags.Add(New KeyValuePair(Of Byte, String)(32, artistReader.ReadValue()))
+                                tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Artist, artistReader.ReadValue()))
                               End If
                             Loop
                           End Using
@@ -393,13 +393,13 @@ Partial Public Class XboxApi
         Dim album As String = String.Empty
         For tagIndex = 0 To track.Length - 1
           Select Case track(tagIndex).Key
-            Case 1
+            Case EnumTags.Id
               ' An entry that already carries key 1 is taken as its id without a lookup.
               identifiers(index) = track(tagIndex).Value
               GoTo NextCriteria
-            Case 32 : artist = track(tagIndex).Value
-            Case 65 : title = StripTitleSuffix(track(tagIndex).Value)
-            Case 30 : album = track(tagIndex).Value
+            Case EnumTags.Artist : artist = track(tagIndex).Value
+            Case EnumTags.Title : title = StripTitleSuffix(track(tagIndex).Value)
+            Case EnumTags.Album : album = track(tagIndex).Value
           End Select
         Next
 
@@ -973,8 +973,8 @@ NextCriteria:
           Do While reader.Read()
             If reader.NodeType = Xml.XmlNodeType.Element Then
               Select Case reader.Name
-                Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(1, reader.ReadValue()))
-                Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(65, reader.ReadValue()))
+                Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Id, reader.ReadValue()))
+                Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Title, reader.ReadValue()))
                 Case StringTable.Lookup(-1979012750) : tags.Add(New KeyValuePair(Of Byte, String)(67, reader.ReadValue()))
                 Case StringTable.Lookup(-1979012506) : Integer.TryParse(reader.ReadValue(), total)
               End Select
@@ -1167,11 +1167,11 @@ NextCriteria:
           Do While reader.Read()
             If reader.NodeType = Xml.XmlNodeType.Element Then
               Select Case reader.Name
-                Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(1, reader.ReadValue()))
+                Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Id, reader.ReadValue()))
                 ' rights is not cleared at the end of an item, so an item without this field
                 ' keeps the previous item's value.
-                Case StringTable.Lookup(-1979013904) : rights = reader.ReadValue() : tags.Add(New KeyValuePair(Of Byte, String)(84, rights))
-                Case StringTable.Lookup(-1979012760) : albumName = reader.ReadValue() : tags.Add(New KeyValuePair(Of Byte, String)(30, albumName))
+                Case StringTable.Lookup(-1979013904) : rights = reader.ReadValue() : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Streaming, rights))
+                Case StringTable.Lookup(-1979012760) : albumName = reader.ReadValue() : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Album, albumName))
                 Case StringTable.Lookup(-1979012765) : tags.Add(New KeyValuePair(Of Byte, String)(40, reader.ReadValue()))
                 Case StringTable.Lookup(-1979012816)
                   Using artistReader = reader.ReadSubtree()
@@ -1377,10 +1377,10 @@ NextCriteria:
         Select Case reader.Name
           Case StringTable.Lookup(-1979011978)
             Dim id As String = reader.ReadValue()
-            tags.Add(New KeyValuePair(Of Byte, String)(1, id))
+            tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Id, id))
             ' Key 2 holds the id with the catalogue prefix in front.
             tags.Add(New KeyValuePair(Of Byte, String)(2, StringTable.Lookup(-1979013117) & id))
-          Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(65, reader.ReadValue()))
+          Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Title, reader.ReadValue()))
           Case StringTable.Lookup(-1979013168) : extraArtist = reader.ReadValue()
           Case StringTable.Lookup(-1979014144)
             Dim releaseDate As String = reader.ReadValue()
@@ -1400,7 +1400,7 @@ NextCriteria:
                   Select Case albumReader.Name
                     Case StringTable.Lookup(-1979011978) : tags.Add(New KeyValuePair(Of Byte, String)(27, albumReader.ReadValue()))
                     Case StringTable.Lookup(-1979012765) : tags.Add(New KeyValuePair(Of Byte, String)(40, albumReader.ReadValue()))
-                    Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(30, albumReader.ReadValue()))
+                    Case StringTable.Lookup(-1979012760) : tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Album, albumReader.ReadValue()))
                   End Select
                 End If
               Loop
@@ -1441,7 +1441,7 @@ NextCriteria:
           Case StringTable.Lookup(-1979012750) : tags.Add(New KeyValuePair(Of Byte, String)(67, reader.ReadValue()))
           Case StringTable.Lookup(-1979014020)
             If reader.ReadList().Contains(StringTable.Lookup(-1979013239)) Then
-              tags.Add(New KeyValuePair(Of Byte, String)(84, StringTable.Lookup(-1979012866)))
+              tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Streaming, StringTable.Lookup(-1979012866)))
             End If
           Case StringTable.Lookup(-1979012506) : Integer.TryParse(reader.ReadValue(), total)
         End Select
@@ -1473,7 +1473,7 @@ NextCriteria:
             Select Case reader.Name
               Case StringTable.Lookup(-1979011978)
                 artistId = reader.ReadValue()
-                tags.Add(New KeyValuePair(Of Byte, String)(1, artistId))
+                tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Id, artistId))
               Case StringTable.Lookup(-1979012760)
                 Dim artistName As String = reader.ReadValue()
                 If artistId IsNot Nothing Then
@@ -1481,7 +1481,7 @@ NextCriteria:
                     artistIds(artistName) = artistId
                   End SyncLock
                 End If
-                tags.Add(New KeyValuePair(Of Byte, String)(32, artistName))
+                tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Artist, artistName))
               Case StringTable.Lookup(-1979012654) : AddGenres(tags, reader.ReadList())
               Case StringTable.Lookup(-1979012765) : tags.Add(New KeyValuePair(Of Byte, String)(40, reader.ReadValue()))
               Case StringTable.Lookup(-1979012750) : tags.Add(New KeyValuePair(Of Byte, String)(67, reader.ReadValue()))
@@ -1560,7 +1560,7 @@ NextCriteria:
                          ByVal artists As List(Of String),
                          ByVal extraArtist As String)
     If artists.Count > 0 Then
-      tags.Add(New KeyValuePair(Of Byte, String)(32, artists(0)))
+      tags.Add(New KeyValuePair(Of Byte, String)(EnumTags.Artist, artists(0)))
       If extraArtist IsNot Nothing AndAlso extraArtist.StartsWith(StringTable.Lookup(-1979013337)) Then
         artists.Add(extraArtist.Substring(6))
       End If
