@@ -1220,21 +1220,21 @@ NextCriteria:
                             ' A duration that parses as a time is stored as milliseconds.
                             ' Example: "00:03:25" becomes 205000.
                             If DateTime.TryParse(duration, time) Then duration = CInt(time.TimeOfDay.TotalMilliseconds).ToString()
-                            trackInfo.Append(duration) : trackInfo.Append(ChrW(0))
-                          Case StringTable.Lookup(-1979014038) : trackInfo.Append(trackReader.ReadValue()) : trackInfo.Append(ChrW(0))
+                            trackInfo.Append(duration) : trackInfo.Append(ControlChars.NullChar)
+                          Case StringTable.Lookup(-1979014038) : trackInfo.Append(trackReader.ReadValue()) : trackInfo.Append(ControlChars.NullChar)
                           Case StringTable.Lookup(-1979012816)
                             Dim found As Boolean = False
                             Using artistReader = trackReader.ReadSubtree()
                               Do While artistReader.Read()
                                 If artistReader.NodeType = Xml.XmlNodeType.Element AndAlso artistReader.Name = StringTable.Lookup(-1979012760) AndAlso Not found Then
                                   found = True
-                                  trackInfo.Append(artistReader.ReadValue()) : trackInfo.Append(ChrW(0))
+                                  trackInfo.Append(artistReader.ReadValue()) : trackInfo.Append(ControlChars.NullChar)
                                 End If
                               Loop
                             End Using
-                          Case StringTable.Lookup(-1979011978) : trackInfo.Append(trackReader.ReadValue()) : trackInfo.Append(ChrW(0))
-                          Case StringTable.Lookup(-1979012760) : trackInfo.Append(trackReader.ReadValue()) : trackInfo.Append(ChrW(0))
-                          Case StringTable.Lookup(-1979014020) : trackInfo.Append(If(Not trackReader.ReadList().Contains(StringTable.Lookup(-1979013239)), " "c, "S"c)) : trackInfo.Append(ChrW(0))
+                          Case StringTable.Lookup(-1979011978) : trackInfo.Append(trackReader.ReadValue()) : trackInfo.Append(ControlChars.NullChar)
+                          Case StringTable.Lookup(-1979012760) : trackInfo.Append(trackReader.ReadValue()) : trackInfo.Append(ControlChars.NullChar)
+                          Case StringTable.Lookup(-1979014020) : trackInfo.Append(If(Not trackReader.ReadList().Contains(StringTable.Lookup(-1979013239)), " "c, "S"c)) : trackInfo.Append(ControlChars.NullChar)
                           Case StringTable.Lookup(-1979014093)
                             If isDetails Then
                               continuation = trackReader.ReadValue()
@@ -1654,11 +1654,11 @@ NextCriteria:
           ' Split on line feeds. A trailing newline leaves an empty last element, so Length - 2
           ' picks the last real line. Example: "a\nb\nc\n" splits into four parts, and index 2
           ' gives "c".
-          Dim lines As String() = requester.GetString(playlistUrl, Nothing).Split(ChrW(10))
+          Dim lines As String() = requester.GetString(playlistUrl, Nothing).Split(ControlChars.Lf)
 
           Dim variantUrl As String = lines(lines.Length - 2)
 
-          lines = requester.GetString(variantUrl, Nothing).Split(ChrW(10))
+          lines = requester.GetString(variantUrl, Nothing).Split(ControlChars.Lf)
 
           segmentUrls = New List(Of String)()
 
@@ -1766,7 +1766,7 @@ NextCriteria:
             Using decryptor As New Security.Cryptography.CryptoStream(encryptedStream, aes.CreateDecryptor(key, iv), Security.Cryptography.CryptoStreamMode.Read)
               Dim block(4095) As Byte
               Do
-                Dim read As Integer = decryptor.Read(block, 0, 4096)
+                Dim read As Integer = decryptor.Read(block, 0, block.Length)
                 If read = 0 Then Exit Do
                 ' Plaintext is written back over the start of the same array. The decryptor
                 ' pulls its input through its own buffers, so the write offset trails what it
@@ -2526,7 +2526,7 @@ NextCriteria:
                                              New IO.MemoryStream(Buffer))
           Dim block(4095) As Byte
           Do
-            Dim read As Integer = stream.Read(block, 0, 4096)
+            Dim read As Integer = stream.Read(block, 0, block.Length)
             If read = 0 Then Exit Do
             memory.Write(block, 0, read)
             total += read
@@ -2538,7 +2538,7 @@ NextCriteria:
             Using gzip As New IO.Compression.GZipStream(memory, IO.Compression.CompressionMode.Decompress)
               Using unzipped As New IO.MemoryStream(total)
                 Do
-                  Dim read As Integer = gzip.Read(block, 0, 4096)
+                  Dim read As Integer = gzip.Read(block, 0, block.Length)
                   If read = 0 Then Exit Do
                   unzipped.Write(block, 0, read)
                 Loop
