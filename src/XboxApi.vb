@@ -903,7 +903,7 @@ NextCriteria:
   ''' hash and the limit.
   ''' </summary>
   Public Function GetArtistTopTracks(ByVal artistId As String, ByVal page As Integer, ByVal limit As Integer) As KeyValuePair(Of Byte, String)()()
-    Dim cacheName As String = Hex(StringComparer.OrdinalIgnoreCase.GetHashCode(artistId)) & CStr(limit) & StringTable.Lookup(-1979012330)
+    Dim cacheName As String = Hex(StringComparer.OrdinalIgnoreCase.GetHashCode(artistId)) & limit & StringTable.Lookup(-1979012330)
 
     Dim cache As New Dictionary(Of String, KeyValuePair(Of Byte, String)()())()
     Dim totals As New Dictionary(Of String, Integer)()
@@ -913,7 +913,7 @@ NextCriteria:
     Dim results As New List(Of KeyValuePair(Of Byte, String)())()
     artistId = ResolveArtistId(artistId)
     If artistId IsNot Nothing Then
-      ReadTracks(StringTable.Lookup(-1979013117) & artistId & StringTable.Lookup(-1979012320) & CStr(page), limit, True, results)
+      ReadTracks(StringTable.Lookup(-1979013117) & artistId & StringTable.Lookup(-1979012320) & page, limit, True, results)
     End If
 
     tracks = results.ToArray()
@@ -936,7 +936,7 @@ NextCriteria:
     Dim results As New List(Of KeyValuePair(Of Byte, String)())()
     artistId = ResolveArtistId(artistId)
     If artistId IsNot Nothing Then
-      ReadAlbums(StringTable.Lookup(-1979013117) & artistId & StringTable.Lookup(-1979012439) & CStr(maxResults), True, False, results)
+      ReadAlbums(StringTable.Lookup(-1979013117) & artistId & StringTable.Lookup(-1979012439) & maxResults, True, False, results)
     End If
     Return results.ToArray()
   End Function
@@ -966,7 +966,7 @@ NextCriteria:
       Dim total As Integer = 0
       Dim playlistCount As Integer = 0
       Do
-        Dim response As String = QueryUserService(StringTable.Lookup(-1979012601) & CStr(pageIndex))
+        Dim response As String = QueryUserService(StringTable.Lookup(-1979012601) & pageIndex)
 
         Using reader As New JsonReader(response)
           Dim tags As New List(Of KeyValuePair(Of Byte, String))
@@ -1347,7 +1347,7 @@ NextCriteria:
         Do While results.Count < startCount + limit
           pageIndex += 1
           ' Later pages are requested by rewriting one fragment of url to carry the page number.
-          response = QueryService(url.Replace(StringTable.Lookup(-1979013195), StringTable.Lookup(-1979013181) & CStr(pageIndex)))
+          response = QueryService(url.Replace(StringTable.Lookup(-1979013195), StringTable.Lookup(-1979013181) & pageIndex))
           Dim previousCount As Integer = results.Count
           parseResponse()
           If results.Count = previousCount Then Exit Do
@@ -2412,7 +2412,7 @@ NextCriteria:
   ''' </summary>
   Private Function GetTagValue(ByVal tags As KeyValuePair(Of Byte, String)(), ByVal tag As EnumTags) As String
     For index = 0 To tags.Length - 1
-      If tags(index).Key = CByte(tag) Then Return tags(index).Value
+      If tags(index).Key = tag Then Return tags(index).Value
     Next
 
     Return Nothing
@@ -2483,7 +2483,7 @@ NextCriteria:
         ' rethrowing.
         result = request.BeginGetResponse(Nothing, Nothing)
 
-        If Not DirectCast(result.AsyncWaitHandle, Threading.ManualResetEvent).WaitOne(Timeout, False) Then
+        If Not result.AsyncWaitHandle.WaitOne(Timeout, False) Then
           Throw New Net.WebException(StringTable.Lookup(-1979011798), Net.WebExceptionStatus.Timeout)
         End If
       Catch
